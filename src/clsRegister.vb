@@ -124,6 +124,7 @@ Friend Class clsRegister
                 allLicenses.Add("ztool", defaultLicense)
             Catch
             End Try
+            SaveLicenses()
         End If
     End Sub
 
