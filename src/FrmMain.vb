@@ -6,6 +6,7 @@ Public Class FrmMain
     ' Levels from SCENE_ACTUATOR_CONF sets, by scene, answered by SendSceneConfiguration.
     Private sceneLevels As New Dictionary(Of Integer, Integer)
     Private sendLock As New Object
+    Private logText As String = ""
 
     Private Sub FrmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         gZwave = Me
@@ -66,7 +67,8 @@ Public Class FrmMain
     ''' ZwaveAPI's threads pump events too.
     ''' </summary>
     Friend Sub AddLog(ByVal line As String)
-        txtLog.Text = line & vbCrLf & txtLog.Text
+        logText = line & vbCrLf & logText
+        txtLog.Text = logText
     End Sub
 
     Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click

@@ -61,6 +61,10 @@ Public Class ReportTests
 
     <Fact>
     Public Sub J22_remote_replication_records_are_collected_and_the_setting_saved()
+        Try
+            DeleteSetting("AutoHome", "Settings", "CooperRemotePresent")
+        Catch ex As ArgumentException
+        End Try
         Dim name As String = String.Join(" ", Text.Encoding.ASCII.GetBytes("Kitchen light   ").Select(Function(b) b.ToString("X2")))
         net.Main.Report("2 91 00 1A A5 C7 06 01 01 01")
         net.Main.Report("2 91 00 1A 01 07 02 " & name & " 04 10 01 25 00 00 00 00 00 00 01")
