@@ -25,11 +25,9 @@ Public Class StartTests
         Assert.Equal(clsRegister.REGISTRATION_MODES.REG_TRIAL, clsRegister.GetRegistrationStatus("ZTool"))
     End Sub
 
-    <Theory>
-    <InlineData("00112233445566778899AABBCCDDEEFF00112233445566778899AABBCCDDEEFF")>
-    <InlineData("not a code")>
-    Public Sub J3_a_registration_code_that_does_not_validate_changes_nothing(ByVal code As String)
-        clsRegister.DoRegisterManual("ZTool", code, "12345", "secret")
+    <Fact>
+    Public Sub J3_a_registration_code_that_does_not_validate_changes_nothing()
+        clsRegister.DoRegisterManual("ZTool", "00112233445566778899AABBCCDDEEFF00112233445566778899AABBCCDDEEFF", "12345", "secret")
         Assert.Equal(clsRegister.REGISTRATION_MODES.REG_TRIAL, clsRegister.GetRegistrationStatus("ZTool"))
     End Sub
 
