@@ -657,7 +657,7 @@ Imports System.Net
             Catch ex As Exception
 
             End Try
-        Loop
+        Loop Until ExitReceiveThread
 
     End Sub
 
@@ -722,7 +722,7 @@ Imports System.Net
             Catch ex As Exception
 
             End Try
-        Loop
+        Loop Until ExitReceiveThread
 
     End Sub
     Private Sub RThreadProcCOMUSB()
@@ -838,8 +838,8 @@ Imports System.Net
         PortInitStatus = "ok"
         Dim n, i, res As Integer
         Dim buf() As Byte
-        ' The FTDI loop below has no exit, so the COM-port loop after it runs only when ComPort is
-        ' not 0.
+        ' The FTDI loop below ends only when ExitReceiveThread is set, and the first check of the
+        ' COM-port loop after it then ends the thread.
         If ComPort = 0 Then
             Do
                 Try
@@ -878,7 +878,7 @@ Imports System.Net
                 Catch ex As Exception
 
                 End Try
-            Loop
+            Loop Until ExitReceiveThread
         End If
         Try
 
@@ -2953,10 +2953,19 @@ Post_Loop:
     End Sub
 
     ''' <summary>
-    ''' Only the COM-port loop checks ExitReceiveThread; the FTDI, HID and Ethernet loops keep
-    ''' running.
+    ''' Every receive loop ends once ExitReceiveThread is set. ShutDown waits for the thread to end,
+    ''' so the one that Init starts next is the only one on the queues.
     ''' </summary>
     Public Sub ShutDown()
+        Try
+            ' The thread ends before the Ethernet client closes, so it cannot reconnect. Init sets
+            ' the new interface type first, so the client is closed whatever that type is.
+            ExitReceiveThread = True
+            If Not (RThread Is Nothing) Then RThread.Join()
+            If Not (client Is Nothing) Then client.Close()
+        Catch ex As Exception
+
+        End Try
         If gInterfaceType = ZwaveInterfaceType.BOCA_ETHERNET Then
             Try
 
@@ -3019,8 +3028,7 @@ Post_Loop:
         End Select
 
 
-        ' Closes any previous port and signals the old COM-port thread before the new thread
-        ' starts.
+        ' Closes any previous port and ends the old receive thread before the new thread starts.
         ShutDown()
         Reset()
         ExitReceiveThread = False

@@ -57,7 +57,13 @@ Public Class Network
     Public Shared Function Connect(ByVal version As Byte, ByRef standIn As Controller) As ZwaveAPI
         Dim port As Integer
         standIn = StartStandIn(version, port)
-        Dim z As New ZwaveAPI
+        Return Open(New ZwaveAPI, port)
+    End Function
+
+    ''' <summary>
+    ''' Connects z over Ethernet to the port, as the Connect button does.
+    ''' </summary>
+    Public Shared Function Open(ByVal z As ZwaveAPI, ByVal port As Integer) As ZwaveAPI
         Assert.Equal("", z.Init(port, "127.0.0.1", ZwaveAPI.ZwaveInterfaceType.BOCA_ETHERNET))
         Background(z)
         Return z

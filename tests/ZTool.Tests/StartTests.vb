@@ -60,6 +60,7 @@ Public Class StartTests
             Assert.False(z.IsListening(3))
             Assert.Equal(BitConverter.ToString(standIn.HomeID).Replace("-", ""), z.HomeID)
             Assert.Equal(5, z.InterfaceVersion)
+            z.ShutDown() ' the FTDI stand-in has one link for the whole process
         Next
     End Sub
 
@@ -68,6 +69,19 @@ Public Class StartTests
         Dim port As Integer = Network.FreePort()
         Assert.StartsWith("Cannot connect to Z-Wave Ethernet", New ZwaveAPI().Init(port, "127.0.0.1", ZwaveAPI.ZwaveInterfaceType.BOCA_ETHERNET))
         Assert.StartsWith("Cannot open COM port 5", New ZwaveAPI().Init(5, "", ZwaveAPI.ZwaveInterfaceType.COMPORT_USB))
+    End Sub
+
+    ''' <summary>
+    ''' The stand-in serves one host at a time, so connecting again works only once the first link
+    ''' is closed.
+    ''' </summary>
+    <Fact>
+    Public Sub J4_connecting_again_replaces_the_first_link()
+        Dim port As Integer
+        Network.StartStandIn(5, port)
+        Dim z As ZwaveAPI = Network.Open(New ZwaveAPI, port)
+        Network.Open(z, port)
+        Assert.Equal(2, z.NumberOfNodes)
     End Sub
 
     ''' <summary>
