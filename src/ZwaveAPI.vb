@@ -626,11 +626,10 @@ Imports System.Net
                         For i = 0 To n - 1
                             ProcessByte(buf(i))
                         Next
-                        ' Only one frame is passed on per read; further queued frames wait until
-                        ' more bytes arrive.
-                        If FramesQ.Count > 0 Then
+                        ' Every frame that the read completed is passed on.
+                        Do While FramesQ.Count > 0
                             ProcessFrame(FramesQ.Dequeue())
-                        End If
+                        Loop
 
                     End If
                 End If
@@ -857,10 +856,10 @@ Imports System.Net
                             Next
                         End If
 
-                        ' One frame per read here too; the rest wait for the next bytes.
-                        If FramesQ.Count > 0 Then
+                        ' Every frame that the read completed is passed on here too.
+                        Do While FramesQ.Count > 0
                             ProcessFrame(FramesQ.Dequeue())
-                        End If
+                        Loop
                     End If
                     If TransmitQ.Count > 0 And Not GotSOF Then
                         Do
@@ -2772,7 +2771,8 @@ LP0:
 
 Post_Loop:
         Next
-        Return True
+        ' Both tries answered with NAK or CAN: the controller refused the request.
+        Return False
     End Function
 
 

@@ -102,6 +102,77 @@ Public Class Network
     End Sub
 End Class
 
+''' <summary>
+''' A loopback link between ZwaveAPI and a stand-in of its own. While Refuse is set it answers the
+''' host's frames with NAK itself; while Hold is set it keeps the stand-in's bytes, and Release
+''' hands them on in one write.
+''' </summary>
+Public Class Link
+    Public Refuse, Hold As Boolean
+    Public ReadOnly Port As Integer
+    Private host, device As NetworkStream
+    Private ReadOnly held As New IO.MemoryStream
+
+    Public Sub New()
+        Dim standInPort As Integer
+        Network.StartStandIn(5, standInPort)
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Port = CType(l.LocalEndpoint, IPEndPoint).Port
+        Dim t As New Thread(Sub()
+                                host = l.AcceptTcpClient().GetStream()
+                                l.Stop()
+                                device = New TcpClient("127.0.0.1", standInPort).GetStream()
+                                Dim t2 As New Thread(AddressOf FromDevice) With {.IsBackground = True}
+                                t2.Start()
+                                FromHost()
+                            End Sub) With {.IsBackground = True}
+        t.Start()
+    End Sub
+
+    Private Sub FromHost()
+        Try
+            Do
+                Dim b As Byte = CByte(host.ReadByte())
+                If b = &H1 AndAlso Refuse Then
+                    For i = 1 To host.ReadByte()
+                        host.ReadByte()
+                    Next
+                    ToHost({&H15}, 1)
+                Else
+                    device.WriteByte(b)
+                End If
+            Loop
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Sub FromDevice()
+        Dim buf(1023) As Byte
+        Try
+            Do
+                Dim n As Integer = device.Read(buf, 0, buf.Length)
+                If n = 0 Then Return
+                ToHost(buf, n)
+            Loop
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Sub ToHost(ByVal buf() As Byte, ByVal n As Integer)
+        SyncLock held
+            If Hold Then held.Write(buf, 0, n) Else host.Write(buf, 0, n)
+        End SyncLock
+    End Sub
+
+    Public Sub Release()
+        SyncLock held
+            Hold = False
+            host.Write(held.ToArray(), 0, CInt(held.Length))
+        End SyncLock
+    End Sub
+End Class
+
 <CollectionDefinition("program")>
 Public Class ProgramCollection
     Implements ICollectionFixture(Of Network)

@@ -114,6 +114,31 @@ Public Class NetworkJobTests
         Assert.False(zwave1.NullCommand(9, ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
     End Sub
 
+    ''' <summary>
+    ''' The answer and the callback of a ping can arrive in one read, over Ethernet or the FTDI stick;
+    ''' a controller that answers every try with NAK has refused it.
+    ''' </summary>
+    <Fact>
+    Public Sub J16_a_ping_answered_in_one_read_passes_and_a_refused_one_fails()
+        For Each type In {ZwaveAPI.ZwaveInterfaceType.BOCA_ETHERNET, ZwaveAPI.ZwaveInterfaceType.COMPORT_USB}
+            Dim link As New Link
+            Environment.SetEnvironmentVariable("ZWAVE_STANDIN", "127.0.0.1:" & link.Port)
+            Dim z As New ZwaveAPI
+            Assert.Equal("", z.Init(If(type = ZwaveAPI.ZwaveInterfaceType.COMPORT_USB, 0, link.Port), "127.0.0.1", type))
+            Network.Background(z)
+            link.Hold = True
+            Dim ping As Task(Of Boolean) = Task.Run(Function() z.NullCommand(2, ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
+            Threading.Thread.Sleep(3000) ' the stand-in sends the callback after 2 s without an ACK
+            link.Release()
+            Assert.True(ping.Wait(10000), type.ToString)
+            Assert.True(ping.Result)
+
+            link.Refuse = True
+            Assert.False(z.NullCommand(2, ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
+            z.ShutDown()
+        Next
+    End Sub
+
     <Fact>
     Public Sub J17_the_node_information_broadcast_is_answered()
         Dim sw As Stopwatch = Stopwatch.StartNew()
