@@ -2614,8 +2614,11 @@ LoopMain:
             If srv_id <> 0 Then
                 'if we need to transmit via remote interface
                 Dim z As ZwaveAPI = Nothing
-                For Each z In util.gZwaveRemoteCol
-                    If z.NodeID = srv_id Then Exit For
+                For Each r As ZwaveAPI In util.gZwaveRemoteCol
+                    If r.NodeID = srv_id Then
+                        z = r
+                        Exit For
+                    End If
                 Next
                 'As a safeguard the Z-Wave node -> remote interface link will not be followed
                 'because it might get stuck in a loop - instead we MUST search the remote interface list remotely (IgnenoreRemoteInterfaces = false)
@@ -2637,6 +2640,7 @@ LP0:
                 util.WriteMon("ZWAVE", "Resetting Interface...")
                 Try
                     ExitReceiveThread = True
+                    t = 0
                     Do
                         System.Threading.Thread.Sleep(10)
                         t += 10
@@ -2890,7 +2894,7 @@ Post_Loop:
         End If
         If number_of_nodes > 1 Then
 
-            SendFrameMulti(number_of_nodes, nodelist, tx_data, 3, send_options)
+            SendFrameMulti(number_of_nodes, Array.FindAll(nodelist, Function(s) Val(s) <> 0), tx_data, 3, send_options)
 
         Else
 
