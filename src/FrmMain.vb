@@ -64,10 +64,11 @@ Public Class FrmMain
 
     ''' <summary>
     ''' The newest line goes on top: scrolling the box can hang Mono's X11 driver while
-    ''' ZwaveAPI's threads pump events too.
+    ''' ZwaveAPI's threads pump events too. A NUL, as in the FTDI device description, would end
+    ''' the box's text there and hide every older line, so NULs are dropped.
     ''' </summary>
     Friend Sub AddLog(ByVal line As String)
-        logText = line & vbCrLf & logText
+        logText = line.Replace(vbNullChar, "") & vbCrLf & logText
         txtLog.Text = logText
     End Sub
 

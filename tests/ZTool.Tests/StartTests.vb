@@ -62,6 +62,8 @@ Public Class StartTests
             Assert.Equal(5, z.InterfaceVersion)
             z.ShutDown() ' the FTDI stand-in has one link for the whole process
         Next
+        ' The FTDI description ends in a NUL; the lines before it still show.
+        Assert.True(net.LogShows("Z-Wave Ethernet, connected to interface ok."))
     End Sub
 
     <Fact>
