@@ -1762,8 +1762,8 @@ LoopMain:
         Try
 
             tx_data(0) = &H3
-            tx_data(1) = &H0
-            tx_data(2) = &H2 'FUNC_ID_SERIAL_API_GET_INIT_DATA
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_SERIAL_API_GET_INIT_DATA
 
             If Not SendData(tx_data, 3, True, 0) Then
                 Return False
@@ -1781,8 +1781,8 @@ LoopMain:
         System.Console.WriteLine("Request Node Info, nodeid: " & nodeid)
         Try
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H60 'FUNC_ID_ZW_REQUEST_NODE_INFO
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_REQUEST_NODE_INFO
             tx_data(3) = nodeid
 
             CurrentNode = nodeid
@@ -1804,8 +1804,8 @@ LoopMain:
         System.Console.WriteLine("GetNodeProtocolInfo, nodeid: " & nodeid)
         Try
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H41 'FUNC_ID_ZW_GET_NODE_PROTOCOL_INFO
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_GET_NODE_PROTOCOL_INFO
             tx_data(3) = nodeid
 
 
@@ -1828,8 +1828,8 @@ LoopMain:
 
 
             tx_data(0) = &H7
-            tx_data(1) = &H0
-            tx_data(2) = &H3 'FUNC_ID_SERIAL_API_APPL_NODE_INFORMATION
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_SERIAL_API_APPL_NODE_INFORMATION
             tx_data(3) = listening
             tx_data(4) = node_generic
             tx_data(5) = node_specific
@@ -1850,8 +1850,8 @@ LoopMain:
 
 
             tx_data(0) = &H3
-            tx_data(1) = &H0
-            tx_data(2) = &H7 'FUNC_ID_SERIAL_API_GET_CAPABILITIES
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_SERIAL_API_GET_CAPABILITIES
 
             If Not SendData(tx_data, 3, False, 0) Then
                 Return False
@@ -1868,8 +1868,8 @@ LoopMain:
 
 
             tx_data(0) = &H3
-            tx_data(1) = &H0
-            tx_data(2) = &H15 'FUNC_ID_ZW_GET_VERSION
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_GET_VERSION
 
             If Not SendData(tx_data, 3, True, 0) Then
                 Return False
@@ -1886,8 +1886,8 @@ LoopMain:
 
 
             tx_data(0) = &H3
-            tx_data(1) = &H0
-            tx_data(2) = &H20 'FUNC_ID_MEMORY_GET_ID
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_MEMORY_GET_ID
 
             If Not SendData(tx_data, 3, True, 0) Then
                 Return False
@@ -1904,8 +1904,8 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H43 'FUNC_ID_ZW_NEW_CONTROLLER
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_NEW_CONTROLLER
             tx_data(3) = mode
             If Not SendData(tx_data, 4, False, 0) Then
                 Return False
@@ -1923,8 +1923,8 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H4A 'FUNC_ID_ZW_ADD_NODE_TO_NETWORK
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_ADD_NODE_TO_NETWORK
             ' 1 is ADD_NODE_ANY in new_node_values.
             tx_data(3) = 1
             If Not SendData(tx_data, 4, False, 0) Then
@@ -1943,8 +1943,8 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H4B 'FUNC_ID_ZW_REMOVE_NODE_FROM_NETWORK
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_REMOVE_NODE_FROM_NETWORK
             ' 1 is ADD_NODE_ANY in new_node_values; removal uses the same mode values.
             tx_data(3) = 1
             If Not SendData(tx_data, 4, False, 0) Then
@@ -1962,8 +1962,8 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H4B 'FUNC_ID_ZW_REMOVE_NODE_FROM_NETWORK
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_REMOVE_NODE_FROM_NETWORK
             ' 5 is ADD_NODE_STOP in new_node_values.
             tx_data(3) = 5
             If Not SendData(tx_data, 4, False, 0) Then
@@ -1982,8 +1982,8 @@ LoopMain:
         Try
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H4A 'FUNC_ID_ZW_ADD_NODE_TO_NETWORK
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_ADD_NODE_TO_NETWORK
             ' 5 is ADD_NODE_STOP in new_node_values.
             tx_data(3) = 5
             If Not SendData(tx_data, 4, False, 0) Then
@@ -2006,11 +2006,11 @@ LoopMain:
                 AddNodeStatus = new_node_status_values.ADD_NODE_STATUS_STARTING
             End If
             tx_data(0) = &H4
-            tx_data(1) = &H0
+            tx_data(1) = REQUEST
             If MakePrimary Then
-                tx_data(2) = &H4D 'FUNC_ID_ZW_CONTROLLER_CHANGE
+                tx_data(2) = FUNC_ID_ZW_CONTROLLER_CHANGE
             Else
-                tx_data(2) = &H4A 'FUNC_ID_ZW_ADD_NODE_TO_NETWORK
+                tx_data(2) = FUNC_ID_ZW_ADD_NODE_TO_NETWORK
             End If
             tx_data(3) = mode
             If Not SendData(tx_data, 4, False, 0) Then
@@ -2028,8 +2028,8 @@ LoopMain:
         Try
             NodeNeighborUpdateResponse = 0
             tx_data(0) = &H5
-            tx_data(1) = &H0
-            tx_data(2) = &H48
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_REQUEST_NODE_NEIGHBOR_UPDATE
             tx_data(3) = nodeid
             tx_data(4) = &H3 'DISCOVERY ONLY
 
@@ -2052,7 +2052,7 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
+            tx_data(1) = REQUEST
             tx_data(2) = FUNC_ID_ZW_REMOVE_FAILED_NODE_ID
             tx_data(3) = nodeid
 
@@ -2078,8 +2078,8 @@ LoopMain:
 
 
             tx_data(0) = &H5
-            tx_data(1) = &H0
-            tx_data(2) = &H46
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_ASSIGN_RETURN_ROUTE
             tx_data(3) = src_nodeid
             tx_data(4) = dest_node
 
@@ -2112,8 +2112,8 @@ LoopMain:
 
 
             tx_data(0) = &H7
-            tx_data(1) = &H0
-            tx_data(2) = &H80
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_GET_ROUTING_TABLE_LINE
             tx_data(3) = src_nodeid
             tx_data(4) = &H0
             If RemoveNonRepeatingNodes Then
@@ -2140,8 +2140,8 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H47
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_DELETE_RETURN_ROUTE
             tx_data(3) = src_nodeid
 
 
@@ -2159,8 +2159,8 @@ LoopMain:
         Dim tx_data(2) As Byte
         Try
             tx_data(0) = &H3
-            tx_data(1) = &H0
-            tx_data(2) = &H8 'SerialAPISoft Reset
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_SERIAL_API_SOFT_RESET
             Transmit(tx_data, 3)
         Catch ex As Exception
 
@@ -2173,7 +2173,7 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
+            tx_data(1) = REQUEST
             tx_data(2) = FUNC_ID_ZW_SET_LEARN_MODE
             tx_data(3) = mode
             If Not SendData(tx_data, 4, False, 0) Then
@@ -2225,8 +2225,8 @@ LoopMain:
 
 
             tx_data(0) = &H4
-            tx_data(1) = &H0
-            tx_data(2) = &H42 'FUNC_ID_ZW_SET_DEFAULT
+            tx_data(1) = REQUEST
+            tx_data(2) = FUNC_ID_ZW_SET_DEFAULT
             tx_data(3) = &H3
 
             If Not SendData(tx_data, 4, False, 0) Then
@@ -2291,8 +2291,8 @@ LoopMain:
             ' spare last slot is where Transmit writes the checksum. Example: a two-byte BASIC_GET
             ' gives a length byte of 9 and 11 bytes on the wire with SOF and checksum.
             Dim TX(6 + frame_length + 1) As Byte
-            TX(1) = &H0
-            TX(2) = &H13 'FUNC_ID_ZW_SEND_DATA
+            TX(1) = REQUEST
+            TX(2) = FUNC_ID_ZW_SEND_DATA
             TX(3) = nodeid
             TX(4) = frame_length
 
@@ -2336,8 +2336,8 @@ LoopMain:
         Try
 
             Dim TX(6 + frame_length + number_of_nodes + 1 + 1) As Byte
-            TX(1) = &H0
-            TX(2) = &H14 'FUNC_ID_ZW_SEND_DATA_MULTI
+            TX(1) = REQUEST
+            TX(2) = FUNC_ID_ZW_SEND_DATA_MULTI
             TX(3) = number_of_nodes
             Dim n As Integer
             For n = 0 To number_of_nodes - 1
