@@ -966,10 +966,10 @@ LoopMain:
         System.Console.WriteLine(st)
         System.Console.WriteLine("------")
         Try
-            ' frame(0) is the length, frame(1) the type and frame(2) the function ID. Type 0
-            ' matches REQUEST; type 1 answers a request.
+            ' frame(0) is the length, frame(1) the type and frame(2) the function ID. Type 1
+            ' answers a request.
             Select Case frame(1)
-                Case 0 'Status frame
+                Case REQUEST 'Status frame
                     System.Console.WriteLine("Status Frame Received")
                     Select Case frame(2)
                         Case FUNC_ID_STORE_HOME_ID
@@ -1457,7 +1457,7 @@ LoopMain:
                 Case command_classes.COMMAND_CLASS_SCENE_ACTIVATION
                     util.gZwave.NodeLevelChange(ReportNode, 0, frame(8), command_classes.COMMAND_CLASS_SCENE_ACTIVATION)
                 Case command_classes.COMMAND_CLASS_BATTERY
-                    If frame(7) = 3 Then
+                    If frame(7) = BATTERY_REPORT Then
                         Dim batt_level As Integer = frame(8)
                         util.gZwave.NodeLevelChange(ReportNode, batt_level, 0, command_classes.COMMAND_CLASS_BATTERY)
                     End If
@@ -1582,7 +1582,7 @@ LoopMain:
                             Else
 
                                 CooperReplicationVersion = frame(11)
-                                If CooperReplicationVersion = 6 Then
+                                If CooperReplicationVersion = COOPER_REMOTE_FORMAT_VERSION Then
                                     CNumDevices = frame(12)
                                     CNumEvents = frame(13)
                                     CNumScenes = frame(14)
@@ -1605,7 +1605,7 @@ LoopMain:
                             ' the value of COOPER_REMOTE_FORMAT_VERSION. Before any start the
                             ' version is 0 and records are ignored. After the end marker it stays
                             ' 6, so later records still append.
-                            If CooperReplicationVersion = 6 Then
+                            If CooperReplicationVersion = COOPER_REMOTE_FORMAT_VERSION Then
                                 Dim c As New CDeviceInfo
                                 c.Device_UI_Index = frame(10)
                                 c.Node_ID = frame(11)
@@ -1632,7 +1632,7 @@ LoopMain:
                                 Cdevices.Add(c)
                             End If
                         ElseIf frame(9) = &H3 Then
-                            If CooperReplicationVersion = 6 Then
+                            If CooperReplicationVersion = COOPER_REMOTE_FORMAT_VERSION Then
                                 Dim t As New CSceneInfo
                                 t.Scene_UI_Index = frame(10)
                                 t.Scene_ID = frame(11)
@@ -1648,7 +1648,7 @@ LoopMain:
                                 CScenes.Add(t)
                             End If
                         ElseIf frame(9) = &H4 Then
-                            If CooperReplicationVersion = 6 Then
+                            If CooperReplicationVersion = COOPER_REMOTE_FORMAT_VERSION Then
                                 Dim t As New CSceneDevice
                                 t.Scene_UI_Index = frame(10)
                                 t.Device_UI_Index = frame(11)
@@ -1668,7 +1668,7 @@ LoopMain:
                             End If
 
                         ElseIf frame(9) = &H2 Then
-                            If CooperReplicationVersion = 6 Then
+                            If CooperReplicationVersion = COOPER_REMOTE_FORMAT_VERSION Then
                                 Dim t As New CEventInfo
                                 t.Event_UI_Index = frame(10)
                                 t.Scene_UI_Index = frame(11)
@@ -1925,8 +1925,7 @@ LoopMain:
             tx_data(0) = &H4
             tx_data(1) = REQUEST
             tx_data(2) = FUNC_ID_ZW_ADD_NODE_TO_NETWORK
-            ' 1 is ADD_NODE_ANY in new_node_values.
-            tx_data(3) = 1
+            tx_data(3) = new_node_values.ADD_NODE_ANY
             If Not SendData(tx_data, 4, False, 0) Then
                 Return False
             End If
@@ -1945,8 +1944,8 @@ LoopMain:
             tx_data(0) = &H4
             tx_data(1) = REQUEST
             tx_data(2) = FUNC_ID_ZW_REMOVE_NODE_FROM_NETWORK
-            ' 1 is ADD_NODE_ANY in new_node_values; removal uses the same mode values.
-            tx_data(3) = 1
+            ' Removal uses the same mode values.
+            tx_data(3) = new_node_values.ADD_NODE_ANY
             If Not SendData(tx_data, 4, False, 0) Then
                 Return False
             End If
@@ -1964,8 +1963,7 @@ LoopMain:
             tx_data(0) = &H4
             tx_data(1) = REQUEST
             tx_data(2) = FUNC_ID_ZW_REMOVE_NODE_FROM_NETWORK
-            ' 5 is ADD_NODE_STOP in new_node_values.
-            tx_data(3) = 5
+            tx_data(3) = new_node_values.ADD_NODE_STOP
             If Not SendData(tx_data, 4, False, 0) Then
                 Return False
             End If
@@ -1984,8 +1982,7 @@ LoopMain:
             tx_data(0) = &H4
             tx_data(1) = REQUEST
             tx_data(2) = FUNC_ID_ZW_ADD_NODE_TO_NETWORK
-            ' 5 is ADD_NODE_STOP in new_node_values.
-            tx_data(3) = 5
+            tx_data(3) = new_node_values.ADD_NODE_STOP
             If Not SendData(tx_data, 4, False, 0) Then
                 Return False
             End If
@@ -2842,9 +2839,8 @@ Post_Loop:
             Next
 
 
-            ' Listening flag &H1, generic 2 (NODE_TYPE_STATIC_CONTROLLER in GenericNodeTypes) and
-            ' specific 0, sent without waiting for a reply.
-            ApplicationNodeInformation(&H1, 2, 0)    'Set node_info frame
+            ' Listening flag &H1 and specific 0, sent without waiting for a reply.
+            ApplicationNodeInformation(&H1, GenericNodeTypes.NODE_TYPE_STATIC_CONTROLLER, 0)    'Set node_info frame
 
 
 
@@ -2869,8 +2865,7 @@ Post_Loop:
         Dim tx_data(2) As Byte
         Dim number_of_nodes As Integer
         tx_data(0) = command_classes.COMMAND_CLASS_BASIC
-        ' SWITCH_BINARY_SET has the same value, 1, as BASIC_SET.
-        tx_data(1) = SWITCH_BINARY_SET
+        tx_data(1) = BASIC_SET
         tx_data(2) = command
 
         nodelist = Split(nodes, ",")
