@@ -742,9 +742,7 @@ Imports System.Net
                     Exit Sub
 
                 End If
-                Dim pStrDesc As String = ""
-
-                pStrDesc = Space(64)
+                Dim pStrDesc As String = Space(64)
 
                 Dim dev_idx As Integer
                 For dev_idx = 0 To FT_Device_Count - 1
@@ -975,7 +973,6 @@ LoopMain:
                         Case FUNC_ID_STORE_HOME_ID
 
                         Case FUNC_ID_STORE_NODE_INFO
-                            Dim status As Integer = frame(4)
 
                         Case FUNC_ID_ZW_REMOVE_FAILED_NODE_ID
                             RemoveFailedNodeStatus = frame(4)
@@ -1261,7 +1258,6 @@ LoopMain:
                             End Try
                             ResponseReceived = True
                         Case FUNC_ID_STORE_NODE_INFO
-                            Dim NodeID As Integer = frame(3)
 
                         Case Else
                             System.Console.WriteLine("Unknown response frame: " & frame(2))
@@ -2631,7 +2627,7 @@ LoopMain:
 ' Only the COM-port loop sets ExitReceiveThread, after a write failure, and then ends. Wait up to
 ' 10 s for that thread, abort it, restart the USB device through devcon and start a fresh receive
 ' thread.
-LP0:
+CheckReceiveThread:
         If ExitReceiveThread Then
             If ComPort <> 0 Then
                 util.WriteMon("ZWAVE", "Resetting Interface...")
@@ -2701,13 +2697,13 @@ LP0:
                         If n_try = 1 Then
                             System.Console.WriteLine("No ACK received from Z-Wave send frame, re-trying")
                             If ExitReceiveThread Then
-                                GoTo LP0
+                                GoTo CheckReceiveThread
                             End If
                             GoTo post_loop 'retry
                         Else
                             System.Console.WriteLine("No ACK received from Z-Wave send frame, aborting send")
                             If ExitReceiveThread Then
-                                GoTo LP0
+                                GoTo CheckReceiveThread
                             End If
 
                             ' Stays True until a later send gets an ACK or NAK.
@@ -2845,7 +2841,6 @@ Post_Loop:
 
 
             MemoryGetID()
-            Dim st As Integer = InterfaceVersion
         End If
 
         GettingControllerInfo = False
