@@ -34,7 +34,7 @@ Public Class NetworkJobTests
     End Function
 
     <Fact>
-    Public Sub J6_J7_a_node_is_added_then_removed()
+    Public Sub a_node_is_added_then_removed()
         Dim id As Integer = AddNode()
         Assert.True(net.Main.Nodes.ContainsKey(id))
         Assert.True(zwave1.nodes(id).exists)
@@ -49,7 +49,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J8_node_information_gives_the_classes_and_fails_for_an_unknown_node()
+    Public Sub node_information_gives_the_classes_and_fails_for_an_unknown_node()
         Assert.True(zwave1.GetNodeDetails(2))
         Assert.Equal({ZwaveAPI.command_classes.COMMAND_CLASS_BASIC, ZwaveAPI.command_classes.COMMAND_CLASS_SWITCH_BINARY,
                       ZwaveAPI.command_classes.COMMAND_CLASS_SWITCH_ALL, ZwaveAPI.command_classes.COMMAND_CLASS_MANUFACTURER_SPECIFIC,
@@ -58,13 +58,13 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J9_neighbour_update_is_done_or_failed()
+    Public Sub neighbour_update_is_done_or_failed()
         Assert.True(zwave1.RequestNodeNeighborUpdate(2))
         Assert.False(zwave1.RequestNodeNeighborUpdate(9))
     End Sub
 
     <Fact>
-    Public Sub J10_a_failed_node_is_removed_but_never_the_controller()
+    Public Sub a_failed_node_is_removed_but_never_the_controller()
         Dim id As Integer = AddNode()
         Assert.True(zwave1.RemoveFailedNode(id))
         Assert.False(net.Main.Nodes.ContainsKey(id))
@@ -72,20 +72,20 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J11_return_routes_are_assigned_and_deleted()
+    Public Sub return_routes_are_assigned_and_deleted()
         Assert.True(zwave1.AddReturnRoutes(3, 2))
         Assert.True(zwave1.DeleteReturnRoutes(3, 2))
     End Sub
 
     <Fact>
-    Public Sub J12_the_routing_table_holds_the_neighbours()
+    Public Sub the_routing_table_holds_the_neighbours()
         Assert.True(zwave1.GetRoutingInfo(2, False))
         Assert.Equal(29, zwave1.m_reportBufferLen)
         Assert.Equal(&H5, zwave1.m_reportBuffer(0)) ' nodes 1 and 3
     End Sub
 
     <Fact>
-    Public Sub J13_levels_are_set_on_several_nodes_and_an_empty_list_is_refused()
+    Public Sub levels_are_set_on_several_nodes_and_an_empty_list_is_refused()
         Assert.Equal(0, zwave1.SendBasicCommand(255, "2,3", ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
         Assert.Equal(255, net.Main.Nodes(2).Level)
         Assert.Equal(255, net.Main.Nodes(3).Level)
@@ -94,14 +94,14 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J14_the_level_read_back_is_logged()
+    Public Sub the_level_read_back_is_logged()
         Assert.Equal(0, zwave1.SendBasicCommand(42, "3", ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
         Assert.Equal(0, zwave1.GetLevel(3))
         Assert.True(net.LogShows("Node 3 COMMAND_CLASS_BASIC level 42"))
     End Sub
 
     <Fact>
-    Public Sub J15_a_raw_command_and_a_raw_frame_are_sent()
+    Public Sub a_raw_command_and_a_raw_frame_are_sent()
         Assert.Equal(0, zwave1.SendRaw(2, {&H25, &H1, &H0}, 3))
         Assert.Equal(0, net.Main.Nodes(2).Level)
         Dim r() As Byte = zwave1.SendProtocolRaw({&H7, &H0, &H80, &H3, &H0, &H0, &H3}, 7, True, 0)
@@ -109,7 +109,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J16_a_ping_is_answered_by_a_node_in_the_network_only()
+    Public Sub a_ping_is_answered_by_a_node_in_the_network_only()
         Assert.True(zwave1.NullCommand(2, ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
         Assert.False(zwave1.NullCommand(9, ZwaveAPI.transmit_options_values.DEFAULT_SEND_OPTIONS))
     End Sub
@@ -119,7 +119,7 @@ Public Class NetworkJobTests
     ''' a controller that answers every try with NAK has refused it.
     ''' </summary>
     <Fact>
-    Public Sub J16_a_ping_answered_in_one_read_passes_and_a_refused_one_fails()
+    Public Sub a_ping_answered_in_one_read_passes_and_a_refused_one_fails()
         For Each type In {ZwaveAPI.ZwaveInterfaceType.BOCA_ETHERNET, ZwaveAPI.ZwaveInterfaceType.COMPORT_USB}
             Dim link As New Link
             Environment.SetEnvironmentVariable("ZWAVE_STANDIN", "127.0.0.1:" & link.Port)
@@ -140,7 +140,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J17_the_node_information_broadcast_is_answered()
+    Public Sub the_node_information_broadcast_is_answered()
         Dim sw As Stopwatch = Stopwatch.StartNew()
         zwave1.SendNodeInformationFrame()
         Assert.True(sw.Elapsed.TotalSeconds < 10)
@@ -148,7 +148,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J18_replication_send_make_primary_and_receive_run_to_done()
+    Public Sub replication_send_make_primary_and_receive_run_to_done()
         Dim standIn As Controller = Nothing
         Dim z As ZwaveAPI = Network.Connect(5, standIn)
         z.ReplicationSend(False)
@@ -163,7 +163,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J18_replication_receive_on_an_interface_of_version_2()
+    Public Sub replication_receive_on_an_interface_of_version_2()
         Dim standIn As Controller = Nothing
         Dim z As ZwaveAPI = Network.Connect(2, standIn)
         z.ReplicationReceive()
@@ -172,7 +172,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J19_reset_leaves_an_empty_network()
+    Public Sub reset_leaves_an_empty_network()
         Dim standIn As Controller = Nothing
         Dim z As ZwaveAPI = Network.Connect(5, standIn)
         z.ResetController()
@@ -182,7 +182,7 @@ Public Class NetworkJobTests
     End Sub
 
     <Fact>
-    Public Sub J20_the_node_table_is_saved_and_restored_into_a_reset_controller()
+    Public Sub the_node_table_is_saved_and_restored_into_a_reset_controller()
         Dim standIn As Controller = Nothing
         Dim z As ZwaveAPI = Network.Connect(5, standIn)
         Dim homeID As String = z.HomeID

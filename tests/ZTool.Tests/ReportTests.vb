@@ -14,7 +14,7 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub J21_reports_from_nodes_are_logged_and_answered()
+    Public Sub reports_from_nodes_are_logged_and_answered()
         Dim reports As New Dictionary(Of String, String) From {
             {"2 20 01 63", "Node 2 COMMAND_CLASS_BASIC level 99"},
             {"2 25 03 FF", "Node 2 COMMAND_CLASS_BASIC level 255"},
@@ -40,7 +40,7 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub J21_manufacturer_reports_are_logged_from_an_interface_of_version_2()
+    Public Sub manufacturer_reports_are_logged_from_an_interface_of_version_2()
         Dim standIn As Controller = Nothing
         Network.Connect(2, standIn)
         standIn.Report("2 72 05 00 1E 00 02 00 03")
@@ -52,7 +52,7 @@ Public Class ReportTests
     ''' report at once instead of waiting out its own send.
     ''' </summary>
     <Fact>
-    Public Sub J21_a_basic_get_is_answered_without_holding_the_receive_thread()
+    Public Sub a_basic_get_is_answered_without_holding_the_receive_thread()
         net.Main.Report("2 20 02")
         net.Main.Report("2 30 03 77")
         Assert.True(net.LogShows("Node 2 COMMAND_CLASS_SENSOR_BINARY level 119", 5))
@@ -60,7 +60,7 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub J22_remote_replication_records_are_collected_and_the_setting_saved()
+    Public Sub remote_replication_records_are_collected_and_the_setting_saved()
         Try
             DeleteSetting("AutoHome", "Settings", "CooperRemotePresent")
         Catch ex As ArgumentException

@@ -10,7 +10,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J1_trial_starts_at_first_start_and_its_licence_is_kept()
+    Public Sub trial_starts_at_first_start_and_its_licence_is_kept()
         Assert.Equal("ZTool - trial, 30 days left", net.Form.Text)
         Assert.True(IO.File.Exists(IO.Path.Combine(Network.DataHome, "ZTool", "licenses.bin")))
         clsRegister.InitLicenses()
@@ -19,20 +19,20 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J2_online_registration_is_refused_and_the_trial_stays()
+    Public Sub online_registration_is_refused_and_the_trial_stays()
         Assert.NotEqual(0, clsRegister.DoRegisterInternet("ZTool", "12345", "secret", "1.0.0.0"))
         Assert.NotEqual("", clsRegister.LastErrorString)
         Assert.Equal(clsRegister.REGISTRATION_MODES.REG_TRIAL, clsRegister.GetRegistrationStatus("ZTool"))
     End Sub
 
     <Fact>
-    Public Sub J3_a_registration_code_that_does_not_validate_changes_nothing()
+    Public Sub a_registration_code_that_does_not_validate_changes_nothing()
         clsRegister.DoRegisterManual("ZTool", "00112233445566778899AABBCCDDEEFF00112233445566778899AABBCCDDEEFF", "12345", "secret")
         Assert.Equal(clsRegister.REGISTRATION_MODES.REG_TRIAL, clsRegister.GetRegistrationStatus("ZTool"))
     End Sub
 
     <Fact>
-    Public Sub J4_J5_connect_from_the_window_shows_the_controller_and_its_nodes()
+    Public Sub connect_from_the_window_shows_the_controller_and_its_nodes()
         Dim status As String = ""
         Dim items As New List(Of String)
         net.OnUI(Sub()
@@ -47,7 +47,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J4_USB_FTDI_and_HID_reach_the_controller()
+    Public Sub USB_FTDI_and_HID_reach_the_controller()
         For Each type In {ZwaveAPI.ZwaveInterfaceType.COMPORT_USB, ZwaveAPI.ZwaveInterfaceType.USB_HID}
             Dim port As Integer
             Dim standIn As Controller = Network.StartStandIn(5, port)
@@ -67,7 +67,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J4_Init_reports_an_interface_it_cannot_open()
+    Public Sub Init_reports_an_interface_it_cannot_open()
         Dim port As Integer = Network.FreePort()
         Assert.StartsWith("Cannot connect to Z-Wave Ethernet", New ZwaveAPI().Init(port, "127.0.0.1", ZwaveAPI.ZwaveInterfaceType.BOCA_ETHERNET))
         Assert.StartsWith("Cannot open COM port 5", New ZwaveAPI().Init(5, "", ZwaveAPI.ZwaveInterfaceType.COMPORT_USB))
@@ -78,7 +78,7 @@ Public Class StartTests
     ''' is closed.
     ''' </summary>
     <Fact>
-    Public Sub J4_connecting_again_replaces_the_first_link()
+    Public Sub connecting_again_replaces_the_first_link()
         Dim port As Integer
         Network.StartStandIn(5, port)
         Dim z As ZwaveAPI = Network.Open(New ZwaveAPI, port)
@@ -91,7 +91,7 @@ Public Class StartTests
     ''' process must end although the receive thread runs on.
     ''' </summary>
     <Fact>
-    Public Sub J23_disconnect_ends_the_program()
+    Public Sub disconnect_ends_the_program()
         Dim port As Integer
         Network.StartStandIn(5, port)
         Dim psi As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ZTool.exe") & """") With {.UseShellExecute = False}
